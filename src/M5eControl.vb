@@ -237,6 +237,7 @@ Public Class M5eControl
         If mReadTagStopped.WaitOne(Timeout_ms, False) Then
             TimeOut = False
         Else
+            TimeOut = True
             Log.Send(LogLevel.Error, "StopReadTagWithWait - *** TimeOut ***")
         End If
 
@@ -260,6 +261,7 @@ Public Class M5eControl
         If mWriteTagStopped.WaitOne(Timeout_ms, False) Then
             TimeOut = False
         Else
+            TimeOut = True
             Log.Send(LogLevel.Error, "StopWriteTagWithWait - *** TimeOut ***")
         End If
 
@@ -546,7 +548,7 @@ Public Class M5eControl
 
         ' The setter results here are not checked.
         mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.SESSION, Nothing, CByte(mGen2Session))
-        IsSuccess4 = mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.Q_PROTOCOL_PARAMS, 0, Nothing)
+        IsSuccess4 = mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.Q_PROTOCOL_PARAMS, 0, mGen2StartingQ)
         IsSuccess4 = mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.TARGET, 1, CByte(mGen2Target))
         IsSuccess4 = mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.SCANTIME, Nothing, 1)
 

@@ -67,6 +67,22 @@ Public Class M5eControlTests
     End Sub
 
     <Fact>
+    Public Sub StopFromAReadHandlerTimesOutAndStillStops()
+        Dim Reader = StartReader(Field(BlankTag))
+        Dim Stopping As Integer = 0
+        AddHandler Reader.RFIDTagsRead, Sub(sender, Tags)
+                                            If Interlocked.Exchange(Stopping, 1) = 0 Then
+                                                Reader.Record("TimedOut " & Reader.StopReadTagWithWait(200))
+                                            End If
+                                        End Sub
+
+        Reader.StartReadTag(Timeout.Infinite)
+
+        Assert.Equal("TimedOut True", Reader.WaitFor("TimedOut"))
+        Reader.WaitFor("Status Idle")
+    End Sub
+
+    <Fact>
     Public Sub ProcessTimeoutFaults()
         Dim Reader = StartReader(Field(BlankTag))
 
@@ -121,8 +137,9 @@ Public Class M5eControlTests
         Assert.Equal(23.0, Reader.TxPower)
         Reader.TxPower = 5
         Assert.Equal(10.0, Reader.TxPower)
+        Reader.Gen2StartingQ = 2
         Reader.Gen2StartingQ = 5
-        Assert.Equal(CByte(4), Reader.Gen2StartingQ)
+        Assert.Equal(CByte(2), Reader.Gen2StartingQ)
 
         mReader = Reader
         Reader.ComPort = Field(BlankTag)
@@ -135,6 +152,7 @@ Public Class M5eControlTests
         Dim Settings = Reader.Settings
         Assert.Equal({2000US, 2000US}, {Settings.PowerMin, Settings.PowerMax})
         Assert.Equal(Antennas.Antenna2, Settings.Antenna)
+        Assert.Equal(CByte(2), Settings.Q)
     End Sub
 
     <Fact>
