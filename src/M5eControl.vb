@@ -87,7 +87,7 @@ Public Class M5eControl
     Protected mSerialNumber As String = ""
 
     Protected mAntenna As Antennas = Antennas.NoAntenna
-    Protected mTxPower_dBm As Double = 24.0
+    Protected mTxPower_dBm As Double = 23.0
     Protected mGen2StartingQ As Byte = 4
 
     Protected mGen2Session As C1G2.Session = C1G2.Session.S0
@@ -233,6 +233,7 @@ Public Class M5eControl
     Public Function StopReadTagWithWait(Optional Timeout_ms As Integer = 1500) As Boolean
         Dim TimeOut As Boolean = False
 
+        mReadTagStopped.Reset()
         StopReadTag()
         If mReadTagStopped.WaitOne(Timeout_ms, False) Then
             TimeOut = False
@@ -257,6 +258,7 @@ Public Class M5eControl
     Public Function StopWriteTagWithWait(Optional Timeout_ms As Integer = 1500) As Boolean
         Dim TimeOut As Boolean = False
 
+        mWriteTagStopped.Reset()
         StopWriteTag()
         If mWriteTagStopped.WaitOne(Timeout_ms, False) Then
             TimeOut = False

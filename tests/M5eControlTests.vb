@@ -62,6 +62,7 @@ Public Class M5eControlTests
         Reader.StartReadTag(Timeout.Infinite)
 
         Assert.Equal("Read " & BlankTag & "," & AWCTag, Reader.WaitFor("Read "))
+        Assert.Equal(2300US, Reader.Settings.PowerMax)
         Assert.False(Reader.StopReadTagWithWait())
         Reader.WaitFor("Status Idle")
     End Sub
@@ -80,6 +81,8 @@ Public Class M5eControlTests
 
         Assert.Equal("TimedOut True", Reader.WaitFor("TimedOut"))
         Reader.WaitFor("Status Idle")
+        Reader.Stop()
+        Assert.True(Reader.StopReadTagWithWait(200))
     End Sub
 
     <Fact>
@@ -96,11 +99,15 @@ Public Class M5eControlTests
     Public Sub WritesABlankTag()
         Dim Port As String = Field(BlankTag)
         Dim Reader = StartReader(Port)
+        AddHandler Reader.WriteDataResponse, Sub(sender, Status, Data, Msg) Reader.Record("TimedOut " & Reader.StopWriteTagWithWait(200))
 
         Reader.StartWriteTag(5000, {&HAC96US, 1, 2, 3, 4, 5, 6})
 
         Assert.Equal("Write True AC96,0001,0002,0003,0004,0000", Reader.WaitFor("Write"))
         Assert.Equal({"AC9600010002000300040000"}, File.ReadAllLines(Port))
+        Assert.Equal("TimedOut True", Reader.WaitFor("TimedOut"))
+        Reader.StartWriteTag(5000, {&HAC96US, 1, 2, 3, 4, 5, 6})
+        Assert.Equal("TimedOut True", Reader.WaitFor("TimedOut"))
     End Sub
 
     <Fact>
