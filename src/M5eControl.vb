@@ -294,8 +294,8 @@ Public Class M5eControl
                 Else
                     '## Process the Command Queue entries
                     While Not Me.mEventQueue.IsEmpty
-                        Dim Event1 = Me.mEventQueue.Dequeue()
-                        ProcessEventQueue(Event1)
+                        Dim QueuedEvent = Me.mEventQueue.Dequeue()
+                        ProcessEventQueue(QueuedEvent)
                     End While
 
                     '## Run code in the appropriate state
@@ -344,9 +344,9 @@ Public Class M5eControl
         ReconnectReader()                    'Close port and clean up mComm if not already done.
         RaiseEvent StatusChange(Me, CtrlState.Stopped)
     End Sub
-    Private Sub ProcessEventQueue(Event1 As CtrlEvent)
+    Private Sub ProcessEventQueue(QueuedEvent As CtrlEvent)
         '''' The following switch will place the control in the correct state.
-        Select Case Event1.EventId
+        Select Case QueuedEvent.EventId
 
             Case CtrlEventId.ReadTagStart
                 ' Settings are sent at every start, so changes to TxPower, Antenna, Session,
@@ -376,10 +376,10 @@ Public Class M5eControl
 
             Case CtrlEventId.WriteTagStart, CtrlEventId.ReWriteTagStart
                 ' The data is kept here and read by DoWriteTag on a later pass of the same thread.
-                mTagDataToWrite = CType(Event1.Data, UShort())
+                mTagDataToWrite = CType(QueuedEvent.Data, UShort())
                 ' The re-write flag decides whether DoWriteTag demands a blank tag or an already
                 ' formatted one.
-                mTagRewrite = Event1.EventId = CtrlEventId.ReWriteTagStart
+                mTagRewrite = QueuedEvent.EventId = CtrlEventId.ReWriteTagStart
                 mIsIdle = False
 
                 RaiseEvent StatusChange(Me, CtrlState.Gen2WriteEPC)
@@ -390,11 +390,11 @@ Public Class M5eControl
 
             Case CtrlEventId.TagWritten
                 StopWriteTag()
-                RaiseEvent WriteDataResponse(Me, True, TryCast(Event1.Data, UShort()), Nothing)
+                RaiseEvent WriteDataResponse(Me, True, TryCast(QueuedEvent.Data, UShort()), Nothing)
 
             Case CtrlEventId.TagWriteFailed
                 StopWriteTag()
-                RaiseEvent WriteDataResponse(Me, False, Nothing, CStr(Event1.Data))
+                RaiseEvent WriteDataResponse(Me, False, Nothing, CStr(QueuedEvent.Data))
 
             Case CtrlEventId.WriteTagStop, CtrlEventId.ReWriteTagStop
                 mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
