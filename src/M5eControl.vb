@@ -497,7 +497,7 @@ Public Class M5eControl
         Return Nothing
     End Function
 
-    Private Function ConnectToReaderBySerialNumber(SerialNumber As String, ByRef ConnectedCom As UInteger) As String
+    Private Function ConnectToReaderBySerialNumber(SerialNumber As String, ByRef ConnectedBaud As UInteger) As String
 
         If Me.mMercuryComm Is Nothing Then
             Me.mMercuryComm = New MercuryComm()
@@ -508,13 +508,13 @@ Public Class M5eControl
 
         If Not String.IsNullOrEmpty(SerialNumber) Then
             ' Rates are tried in BaudRateList order, and the first rate that connects is kept. If
-            ' none connects, ConnectedCom is left unchanged.
+            ' none connects, ConnectedBaud is left unchanged.
             For Each Baud As UInteger In BaudRateList
-                Dim nhandle As FTDIUSBConnection = New FTDIUSBConnection(SerialNumber, Baud, FTDI.Data_Bits.Bits_8, FTDI.Parity.None, FTDI.Stop_Bits.STOP_BIT_1)
-                Me.mMercuryComm.connect(nhandle)
+                Dim UsbConnection As FTDIUSBConnection = New FTDIUSBConnection(SerialNumber, Baud, FTDI.Data_Bits.Bits_8, FTDI.Parity.None, FTDI.Stop_Bits.STOP_BIT_1)
+                Me.mMercuryComm.connect(UsbConnection)
 
                 If Me.mMercuryComm.IsConnected() Then
-                    ConnectedCom = Baud
+                    ConnectedBaud = Baud
                     Exit For
                 End If
             Next
