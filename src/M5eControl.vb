@@ -155,7 +155,7 @@ Public Class M5eControl
     End Property
     Public ReadOnly Property IsConnected() As Boolean
         Get
-            Return If(mMercuryComm IsNot Nothing AndAlso mMercuryComm.IsConnected(), True, False)
+            Return mMercuryComm IsNot Nothing AndAlso mMercuryComm.IsConnected()
         End Get
     End Property
     Public ReadOnly Property IsIdle() As Boolean
@@ -540,19 +540,17 @@ Public Class M5eControl
         Return 0
     End Function
     Private Sub SetReaderConfiguration()
-        Dim IsSuccess1, IsSuccess2, IsSuccess3, IsSuccess4 As Boolean
-
         ' Power is sent in hundredths of a dBm; for example, 23.0 dBm becomes 2300. Min and max
         ' get the same value, so the power is fixed.
-        IsSuccess1 = mMercuryComm.setPowerMin(CUShort(mTxPower_dBm * 100.0))
-        IsSuccess2 = mMercuryComm.setPowerMax(CUShort(mTxPower_dBm * 100.0))
-        IsSuccess3 = mMercuryComm.setProtocolAntenna(mAntenna, mAntenna)
+        mMercuryComm.setPowerMin(CUShort(mTxPower_dBm * 100.0))
+        mMercuryComm.setPowerMax(CUShort(mTxPower_dBm * 100.0))
+        mMercuryComm.setProtocolAntenna(mAntenna, mAntenna)
 
         ' The setter results here are not checked.
         mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.SESSION, Nothing, CByte(mGen2Session))
-        IsSuccess4 = mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.Q_PROTOCOL_PARAMS, 0, mGen2StartingQ)
-        IsSuccess4 = mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.TARGET, 1, CByte(mGen2Target))
-        IsSuccess4 = mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.SCANTIME, Nothing, 1)
+        mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.Q_PROTOCOL_PARAMS, 0, mGen2StartingQ)
+        mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.TARGET, 1, CByte(mGen2Target))
+        mMercuryComm.setProtocolConfig(ProtocolValue.GEN2, ProtocolParam.SCANTIME, Nothing, 1)
 
     End Sub
 
@@ -573,8 +571,7 @@ Public Class M5eControl
                 End If
             End If
 
-            If IsSuccess Then
-            ElseIf mMercuryComm.LastErrorCode <> &H400 Then
+            If Not IsSuccess AndAlso mMercuryComm.LastErrorCode <> &H400 Then
                 RaiseEvent StatusChange(Me, CtrlState.Faulted)
             End If
 
@@ -640,7 +637,7 @@ Public Class M5eControl
             Dim AWCtag As NorthernApex.CabineTRACK.AWC.AWC96 = Nothing
             AWCtag = NorthernApex.CabineTRACK.AWC.AWC96.Parse(TagList(0).EPCString)
             ' A tag whose EPC parses as AWC96 counts as already formatted.
-            Dim IsAWCTagCorrect As Boolean = (AWCtag Is Nothing) = False
+            Dim IsAWCTagCorrect As Boolean = AWCtag IsNot Nothing
 
             ' A plain write accepts only unformatted tags, and a re-write only formatted ones.
             If IsAWCTagCorrect AndAlso Not Me.mTagRewrite Then
