@@ -341,7 +341,7 @@ Public Class M5eControl
 
         ' The reader is disconnected and listeners get ConnectionStatusChanged(False) before
         ' Stopped.
-        ReconnectReader()                    'Close port and clean up mComm if not already done.
+        ReconnectReader()                    'Close port and clean up mMercuryComm if not already done.
         RaiseEvent StatusChange(Me, CtrlState.Stopped)
     End Sub
     Private Sub ProcessEventQueue(QueuedEvent As CtrlEvent)
